@@ -122,7 +122,7 @@ Public Class rdGoogleSheets
                                     End If
                                     xHtml.WriteAttributeString(sHeader, sCellVal)
                                 Next
-                                PrevColumns = PrevColumns + spreadsheetData.Count
+                                PrevColumns = PrevColumns + r.Values(0).Count
                             End If
                         End If
                     Next
