@@ -1,4 +1,4 @@
-Module Program
+Public Module Program
 
     ''' <summary>
     ''' Runs one job, named by Action, with Name=Value arguments; returns 1 on any failure.
