@@ -96,7 +96,8 @@ Public Class rdGoogleSheets
                                 PrevColumns = PrevColumns + r.Values(0).Count
                             Else
                                 Dim spreadsheetData = r.Values(j)
-                                For i As Integer = 0 To spreadsheetData.Count - 1
+                                ' Cells past the header width have no name and are skipped.
+                                For i As Integer = 0 To Math.Min(spreadsheetData.Count, r.Values(0).Count) - 1
                                     Dim oCell = spreadsheetData(i)
                                     ' An empty cell gets no attribute, so consumers must treat
                                     ' a missing attribute as blank.
