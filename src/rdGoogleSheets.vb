@@ -39,16 +39,16 @@ Public Class rdGoogleSheets
         Dim ci As CultureInfo = If(String.IsNullOrEmpty(sCulture) = True, New CultureInfo("en-us"), New CultureInfo(sCulture))
         Dim sRanges As String() = sCellRange.Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries)
 
-        Dim xHtml As New XmlTextWriter(sOutputFile, System.Text.Encoding.UTF8)
-        xHtml.WriteStartDocument(True)
-        xHtml.WriteStartElement("rdData")
-
         Dim spreadsheetBatchGetResponse As BatchGetValuesResponse
         Using sheetsService As New SheetsService(ServiceInitializer)
             Dim request = sheetsService.Spreadsheets.Values.BatchGet(sID)
             request.Ranges = New Google.Apis.Util.Repeatable(Of String)(sRanges)
             spreadsheetBatchGetResponse = request.Execute()
         End Using
+
+        Dim xHtml As New XmlTextWriter(sOutputFile, System.Text.Encoding.UTF8)
+        xHtml.WriteStartDocument(True)
+        xHtml.WriteStartElement("rdData")
 
         If Not spreadsheetBatchGetResponse.ValueRanges Is Nothing Then
             If spreadsheetBatchGetResponse.ValueRanges.Count > 0 Then
@@ -205,37 +205,38 @@ Public Class rdGoogleSheets
     End Sub
 
     Public Sub WriteListOfSheets(sID As String, sOutputFile As String)
-        Dim xHtml As New XmlTextWriter(sOutputFile, System.Text.Encoding.UTF8)
-        xHtml.WriteStartDocument(True)
-        xHtml.WriteStartElement("rdData")
+        Using xHtml As New XmlTextWriter(sOutputFile, System.Text.Encoding.UTF8)
+            xHtml.WriteStartDocument(True)
+            xHtml.WriteStartElement("rdData")
 
-        Using sheetsService As New SheetsService(ServiceInitializer)
-            Dim get_request = sheetsService.Spreadsheets.Get(sID)
-            Dim docRoot As Google.Apis.Sheets.v4.Data.Spreadsheet = get_request.Execute()
+            Using sheetsService As New SheetsService(ServiceInitializer)
+                Dim get_request = sheetsService.Spreadsheets.Get(sID)
+                Dim docRoot As Google.Apis.Sheets.v4.Data.Spreadsheet = get_request.Execute()
 
-            If Not docRoot Is Nothing Then
-                For Each sheet In docRoot.Sheets
-                    'get list of columns
-                    Dim request1 = sheetsService.Spreadsheets.Values.Get(sID, sheet.Properties.Title)
-                    Dim spreadsheetdata = request1.Execute()
-                    xHtml.WriteStartElement("item")
-                    xHtml.WriteAttributeString("Name", sheet.Properties.Title)
-                    ' A sheet with no values returns no Values collection, so it is reported
-                    ' as 0 rows.
-                    If (spreadsheetdata Is Nothing) OrElse (spreadsheetdata.Values Is Nothing) Then
-                        xHtml.WriteAttributeString("Rows", "0")
-                    Else
-                        xHtml.WriteAttributeString("Rows", spreadsheetdata.Values.Count.ToString("###0"))
-                    End If
-                    xHtml.WriteEndElement()
-                Next
-            End If
+                If Not docRoot Is Nothing Then
+                    For Each sheet In docRoot.Sheets
+                        'get list of columns
+                        Dim request1 = sheetsService.Spreadsheets.Values.Get(sID, sheet.Properties.Title)
+                        Dim spreadsheetdata = request1.Execute()
+                        xHtml.WriteStartElement("item")
+                        xHtml.WriteAttributeString("Name", sheet.Properties.Title)
+                        ' A sheet with no values returns no Values collection, so it is reported
+                        ' as 0 rows.
+                        If (spreadsheetdata Is Nothing) OrElse (spreadsheetdata.Values Is Nothing) Then
+                            xHtml.WriteAttributeString("Rows", "0")
+                        Else
+                            xHtml.WriteAttributeString("Rows", spreadsheetdata.Values.Count.ToString("###0"))
+                        End If
+                        xHtml.WriteEndElement()
+                    Next
+                End If
 
+            End Using
+
+            xHtml.WriteEndDocument()
+            xHtml.Flush()
+            xHtml.Close()
         End Using
-
-        xHtml.WriteEndDocument()
-        xHtml.Flush()
-        xHtml.Close()
 
     End Sub
 
