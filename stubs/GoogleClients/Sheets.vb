@@ -26,36 +26,29 @@ Namespace Google.Apis.Sheets.v4
         Friend Service As BaseClientService
         Public Property Values As ValuesResource
 
-        Public Function [Get](spreadsheetId As String) As GetRequest
-            Return New GetRequest With {.Service = Service, .Path = "v4/spreadsheets/" & Uri.EscapeDataString(spreadsheetId & "")}
+        Public Function [Get](spreadsheetId As String) As GetRequest(Of Data.Spreadsheet)
+            Return New GetRequest(Of Data.Spreadsheet) With {.Service = Service, .Path = "v4/spreadsheets/" & Uri.EscapeDataString(spreadsheetId & "")}
         End Function
 
-        Public Class GetRequest
+        ''' <summary>A GET of one path, its answer read as T.</summary>
+        Public Class GetRequest(Of T)
             Friend Service As BaseClientService, Path As String
 
-            Public Function Execute() As Data.Spreadsheet
-                Return GetJson(Of Data.Spreadsheet)(Service, Path)
+            Public Function Execute() As T
+                Return GetJson(Of T)(Service, Path)
             End Function
         End Class
 
         Public Class ValuesResource
             Friend Service As BaseClientService
 
-            Public Function [Get](spreadsheetId As String, range As String) As GetRequest
-                Return New GetRequest With {.Service = Service, .Path = $"v4/spreadsheets/{Uri.EscapeDataString(spreadsheetId & "")}/values/{Uri.EscapeDataString(range & "")}"}
+            Public Function [Get](spreadsheetId As String, range As String) As GetRequest(Of Data.ValueRange)
+                Return New GetRequest(Of Data.ValueRange) With {.Service = Service, .Path = $"v4/spreadsheets/{Uri.EscapeDataString(spreadsheetId & "")}/values/{Uri.EscapeDataString(range & "")}"}
             End Function
 
             Public Function BatchGet(spreadsheetId As String) As BatchGetRequest
                 Return New BatchGetRequest With {.Service = Service, .Path = $"v4/spreadsheets/{Uri.EscapeDataString(spreadsheetId & "")}/values:batchGet"}
             End Function
-
-            Public Class GetRequest
-                Friend Service As BaseClientService, Path As String
-
-                Public Function Execute() As Data.ValueRange
-                    Return GetJson(Of Data.ValueRange)(Service, Path)
-                End Function
-            End Class
 
             Public Class BatchGetRequest
                 Friend Service As BaseClientService, Path As String
