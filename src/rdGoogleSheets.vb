@@ -95,10 +95,10 @@ Public Class rdGoogleSheets
                             If r.Values.Count <= j Then
                                 PrevColumns = PrevColumns + r.Values(0).Count
                             Else
-                                Dim spreadsheetData = r.Values(j)
+                                Dim row = r.Values(j)
                                 ' Cells past the header width have no name and are skipped.
-                                For i As Integer = 0 To Math.Min(spreadsheetData.Count, r.Values(0).Count) - 1
-                                    Dim oCell = spreadsheetData(i)
+                                For i As Integer = 0 To Math.Min(row.Count, r.Values(0).Count) - 1
+                                    Dim oCell = row(i)
                                     ' An empty cell gets no attribute, so consumers must treat
                                     ' a missing attribute as blank.
                                     If oCell Is Nothing Then Continue For
@@ -216,16 +216,16 @@ Public Class rdGoogleSheets
                 If Not docRoot Is Nothing Then
                     For Each sheet In docRoot.Sheets
                         'get list of columns
-                        Dim request1 = sheetsService.Spreadsheets.Values.Get(sID, sheet.Properties.Title)
-                        Dim spreadsheetdata = request1.Execute()
+                        Dim valuesRequest = sheetsService.Spreadsheets.Values.Get(sID, sheet.Properties.Title)
+                        Dim sheetValues = valuesRequest.Execute()
                         xHtml.WriteStartElement("item")
                         xHtml.WriteAttributeString("Name", sheet.Properties.Title)
                         ' A sheet with no values returns no Values collection, so it is reported
                         ' as 0 rows.
-                        If (spreadsheetdata Is Nothing) OrElse (spreadsheetdata.Values Is Nothing) Then
+                        If (sheetValues Is Nothing) OrElse (sheetValues.Values Is Nothing) Then
                             xHtml.WriteAttributeString("Rows", "0")
                         Else
-                            xHtml.WriteAttributeString("Rows", spreadsheetdata.Values.Count.ToString("###0"))
+                            xHtml.WriteAttributeString("Rows", sheetValues.Values.Count.ToString("###0"))
                         End If
                         xHtml.WriteEndElement()
                     Next
