@@ -13,8 +13,7 @@ Public Class DataNoStore
                              jObj = JToken.Parse(sJson)
                          End Sub)
         If jObj Is Nothing Then Return Nothing
-        Dim oTemp As T = JsonConvert.DeserializeObject(Of T)(jObj.ToString)
-        Return oTemp
+        Return JsonConvert.DeserializeObject(Of T)(jObj.ToString)
     End Function
 
 

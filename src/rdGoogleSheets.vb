@@ -60,7 +60,6 @@ Public Class rdGoogleSheets
                 Dim MaxRows = 0
                 Dim PrevColumns As Integer = 0
 
-                Dim j As Integer
                 ' Each range's first row is taken as its header, and the ranges are laid side
                 ' by side, so PrevColumns is where this range's first column starts in sList
                 ' and in the index lists.
@@ -85,7 +84,7 @@ Public Class rdGoogleSheets
 
                 ' Row 0 holds the headers, so data starts at 1. MaxRows comes from the longest
                 ' range, and shorter ranges add nothing to the later items.
-                For j = 1 To MaxRows - 1
+                For j As Integer = 1 To MaxRows - 1
                     xHtml.WriteStartElement("item")
                     PrevColumns = 0
                     For Each r In spreadsheetBatchGetResponse.ValueRanges
